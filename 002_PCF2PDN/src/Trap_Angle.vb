@@ -1,0 +1,8 @@
+''' <summary>
+''' Adds nothing of its own and behaves exactly as Connector.
+''' </summary>
+Public Class Trap_Angle
+    Inherits Connector
+    Public Sub New()
+    End Sub
+End Class
