@@ -261,7 +261,7 @@ namespace EXPORTPCF
             }
             catch (Exception ex)
             {
-                return ex.Message.ToString();
+                return "Error, " + ex.Message;
             }
         }
         public void ReadProductIni(string app)
@@ -793,7 +793,7 @@ namespace EXPORTPCF
                 Autodesk.Revit.DB.Transform T = conn.CoordinateSystem;
                 ENDPOINTSZ[i] = T.BasisZ;
                 GetDiaThk(conn, ref NPSArr[i], ref ODArr[i], ref WTArr[i]);
-                if (((type == "REDUCER" || type == "ECCENTRIC-REDUCER")) && NPSArr[i] == 0.0)
+                if (((type == "REDUCER" || type == "REDUCER-ECCENTRIC")) && NPSArr[i] == 0.0)
                     NPSArr[i] = ODArr[i];
                 i++;
             }

@@ -341,8 +341,9 @@ Public Class PcfFile
         Select Case UCase(lines(0))
             Case "PIPELINE-REFERENCE"
                 ReadingPcf = PIPELINE_REF
+                If UBound(lines) > 0 Then PipeLineRef = lines(1)
                 Exit Sub
-            Case "ISOGEN-FILES ISOGEN.FLS" ' new pipeline has been started
+            Case "ISOGEN-FILES" ' new pipeline has been started
                 ReadingPcf = HEADER
                 Exit Sub
             Case "UNITS-BORE"
