@@ -8,24 +8,20 @@ Namespace Utility
         Public Findex As Integer = 0
 
         Public Function OpenFileforReading() As Boolean
-            Try
-                Findex = FreeFile()
-                FileOpen(Findex, FileName, OpenMode.Input, OpenAccess.Read)
-            Catch ex As Exception
-                Findex = 0
-                ShowError("Unable to open file '" & FileName & "' for reading.")
-                Return False
-            End Try
-            Return True
+            Return OpenFile(OpenMode.Input, OpenAccess.Read, "reading")
         End Function
 
         Public Function OpenFileforWriting() As Boolean
+            Return OpenFile(OpenMode.Output, OpenAccess.Write, "writing")
+        End Function
+
+        Private Function OpenFile(ByVal mode As OpenMode, ByVal access As OpenAccess, ByVal purpose As String) As Boolean
             Try
                 Findex = FreeFile()
-                FileOpen(Findex, FileName, OpenMode.Output, OpenAccess.Write)
+                FileOpen(Findex, FileName, mode, access)
             Catch ex As Exception
                 Findex = 0
-                ShowError("Unable to open file '" & FileName & "' for writing.")
+                ShowError("Unable to open file '" & FileName & "' for " & purpose & ".")
                 Return False
             End Try
             Return True
