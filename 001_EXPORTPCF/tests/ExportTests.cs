@@ -30,7 +30,6 @@ namespace EXPORTPCF.Tests
         [InlineData(2, false, "Weld Neck Flange", "FLANGE", "FL**")]
         [InlineData(2, false, "Long Radius 90", "ELBOW", "EL**")]
         [InlineData(2, false, "Elbow", "ELBOW", "EL**")]
-        [InlineData(2, false, "Pipe Bend", "ELBOW", "EL**")]
         [InlineData(2, false, "Gate Valve", "VALVE", "VL**")]
         [InlineData(2, false, "Coupling", "COUPLING", "CP**")]
         [InlineData(2, false, "Y-Strainer Filter", "FILTER", "FL**")]

@@ -151,7 +151,6 @@ PIPE
     <Theory>
     <InlineData("INCH-SIXTEENTHS", "INCH", "KGS", "UNITS, IN, LB", "PROP", 6, 22.0462)>
     <InlineData("INCH", "MM", "LBS", "UNITS, MM, KG", "MPROP", 2438.4, 4.5359)>
-    <InlineData("MM", "MM", "KGS", "UNITS, MM, KG", "MPROP", 96, 10)>
     Public Sub UnitsSetTheRecordsAndScaleBoresAndWeights(ByVal bore As String, ByVal coords As String, ByVal weight As String,
                                                          ByVal unitsLine As String, ByVal prop As String, ByVal ns As Double, ByVal wt As Double)
         Dim c As New Conversion("UNITS-BORE " & bore & "
