@@ -476,7 +476,7 @@ namespace EXPORTPCF
                             if (param_Material != null)
                             {
                                 param_str = param_Material.Name;
-                                param_str.Replace(',', '-');
+                                param_str = param_str.Replace(',', '-');
                             }
                         }
                         break;
@@ -496,7 +496,7 @@ namespace EXPORTPCF
             string compdesc = "";
             Parameter compdesc_param = fitting.LookupParameter("Description");
             if (compdesc_param != null)
-                compdesc = compdesc_param.AsString();
+                compdesc = compdesc_param.AsString() ?? "";
 
             if (Fam_Name.IndexOf(str, StringComparison.OrdinalIgnoreCase) >= 0)
                 return true;
@@ -984,7 +984,7 @@ namespace EXPORTPCF
             endPointsStr.Append("    ITEM-CODE    " + GetMaterial(pipe, ref Materials).ToString());
             return endPointsStr.ToString();
         }
-        public void WriteToPCF(string message)
+        public bool WriteToPCF(string message)
         {
             try
             {
@@ -993,7 +993,9 @@ namespace EXPORTPCF
             catch (System.Exception ex)
             {
                 TaskDialog.Show("Error", ex.Message);
+                return false;
             }
+            return true;
         }
         private PipingSystem GetPipingSystemFromElement(Element e)
         {
@@ -1537,8 +1539,8 @@ namespace EXPORTPCF
                 returnStr.AppendLine("    Material    " + Materials[i]);
 
             }
-            WriteToPCF(returnStr.ToString());
-            TaskDialog.Show("MEP System", "Layout is exported to PCF file " + PCFFile);
+            if (WriteToPCF(returnStr.ToString()))
+                TaskDialog.Show("MEP System", "Layout is exported to PCF file " + PCFFile);
             ReleaseLicense(product);
         }
     }

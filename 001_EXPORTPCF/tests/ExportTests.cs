@@ -43,6 +43,7 @@ namespace EXPORTPCF.Tests
         public void GetFittingTypeFromConnectorsAndNames(int connectors, bool reducing, string family, string type, string skey)
         {
             var fitting = Fitting(family, Enumerable.Range(0, connectors).Select(i => (X, X, reducing && i == 1 ? 0.125 : 0.25)).ToArray());
+            fitting.AddParameter("Description", new Parameter((string)null)); // a Description with no value
 
             exporter.GetFittingType(fitting);
 
@@ -143,7 +144,7 @@ namespace EXPORTPCF.Tests
         public void GetMaterialNumbersEachMaterialOnce()
         {
             var steel = new Material(Doc, "Carbon Steel, A106");
-            var iron = new Material(Doc, "Cast Iron");
+            var iron = new Material(Doc, "Cast Iron, Grey");
             var pipeType = new PipeType(Doc);
             pipeType.AddParameter(BuiltInParameter.STRUC_PIPE_MATERIAL, new Parameter(steel.Id));
             var byParameter = new Element(Doc);
@@ -151,7 +152,7 @@ namespace EXPORTPCF.Tests
             var byMaterials = new Element(Doc);
             byMaterials.AddMaterialId(steel.Id);
             var byText = new Element(Doc);
-            byText.AddParameter("Material", new Parameter("CAST IRON"));
+            byText.AddParameter("Material", new Parameter("CAST IRON- GREY"));
             var byNewText = new Element(Doc);
             byNewText.AddParameter("Material", new Parameter("PVC"));
             string[] materials = new string[0];
@@ -160,7 +161,7 @@ namespace EXPORTPCF.Tests
                 .Select(e => exporter.GetMaterial(e, ref materials)).ToArray();
 
             Assert.Equal(new[] { 0, 0, 1, 0, 1, 2, 0 }, numbers);
-            Assert.Equal(new[] { "Carbon Steel- A106", "Cast Iron", "PVC" }, materials);
+            Assert.Equal(new[] { "Carbon Steel- A106", "Cast Iron- Grey", "PVC" }, materials);
         }
 
         // product.ini's useport and port_type, overridden by USEPORT and PORT_TYPE.

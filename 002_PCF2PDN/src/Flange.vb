@@ -63,14 +63,14 @@ Public Class Flange
                     P1.x = General.Decode_double(s(1))
                     P1.y = General.Decode_double(s(2))
                     P1.z = General.Decode_double(s(3))
-                    NS1 = General.decode_ns(s(4))
+                    If (s.Length > 4) Then NS1 = General.decode_ns(s(4))
                     If (s.Length > 5) Then Conn1 = s(5)
                     PointDefined += 1
                 Else
                     P2.x = General.Decode_double(s(1))
                     P2.y = General.Decode_double(s(2))
                     P2.z = General.Decode_double(s(3))
-                    NS2 = General.decode_ns(s(4))
+                    If (s.Length > 4) Then NS2 = General.decode_ns(s(4))
                     If (s.Length > 5) Then Conn2 = s(5)
                 End If
             ' OUTSIDE-DIAMETER and WALL-THICKNESS lines are not read here, so Od and Wtk are

@@ -98,7 +98,7 @@ Module General
     '-----------------------------------------------------------------------------------------------------
     Public BoreUnits As String = "MM"
     Public CoordUnits As String = "MM"
-    Public WtUnits As String = "KGS"
+    Public WtUnits As String = "KG"
 
     ''' <summary>
     ''' When set, nominal bores are read as sixteenths of an inch, 0.0625 inch each.
@@ -658,6 +658,7 @@ Module General
                 ' Millimetres to inches: 254 becomes 10.
                 CoOrdFactor = 1 / 25.4
             End If
+            If CoordUnits = "MM-HUNDREDTHS" Then CoOrdFactor = 0.01 / 25.4
             ' Tolerance is set only here and in the SI branch below, so node merging uses 0 until
             ' the first coordinate is decoded. ENGLISH works in inches with a tolerance of 0.2,
             ' and SI works in millimetres with a tolerance of 5.
@@ -671,6 +672,7 @@ Module General
                 ' the factor from the previous call is kept.
                 CoOrdFactor = 25.4
             End If
+            If CoordUnits = "MM-HUNDREDTHS" Then CoOrdFactor = 0.01
             Tolerance = 5
         End If
 
@@ -762,8 +764,8 @@ Module General
         D1 = GetDistance(P1, p3)
         D2 = GetDistance(p2, p3)
 
-        ' Guards the divisions below when P1 and p3 coincide.
-        If D1 < 0.001 Then Return 0
+        ' Guards the divisions below when P1 or p2 coincides with p3.
+        If D1 < 0.001 Or D2 < 0.001 Then Return 0
 
         Ve1.x = (p3.x - P1.x) / D1
         Ve1.y = (p3.y - P1.y) / D1
@@ -887,7 +889,8 @@ Module General
         m1 = System.Math.Sqrt(v1.x * v1.x + v1.y * v1.y + v1.z * v1.z)
         m2 = System.Math.Sqrt(v2.x * v2.x + v2.y * v2.y + v2.z * v2.z)
 
-        angle_between_vector = System.Math.Acos(dprod / (m1 * m2))
+        ' Rounding can push the cosine of parallel vectors just above 1, where Acos returns NaN.
+        angle_between_vector = System.Math.Acos(Math.Max(-1.0, Math.Min(1.0, dprod / (m1 * m2))))
 
     End Function
     '-------------------------------------------------------------------------------------------------------------
@@ -943,7 +946,7 @@ Module General
         Dim cosy As Double
         Dim cosz As Double
 
-        ' InBetweenPoints needs P1 below P2 on every axis, so both orders are tried.
+        ' InBetweenPoints takes P1 and P2 in either order, so the second call gives the same answer.
         If InBetweenPoints(P1, P2, Cp) = False Then
             If InBetweenPoints(P2, P1, Cp) = False Then
                 Return False
@@ -976,8 +979,9 @@ Module General
     Public Function InBetweenPoints(ByVal P1 As Position, ByVal P2 As Position, ByVal Cp As Position) As Boolean
 
 
-        ' All comparisons are strict, so Cp must lie strictly inside the box on all three axes.
-        If Cp.x > P1.x And Cp.x < P2.x And Cp.y > P1.y And Cp.y < P2.y And Cp.z > P1.z And Cp.z < P2.z Then
+        ' Cp must lie inside the box that P1 and P2 span, edges included, so a pipe along one axis has
+        ' a flat box.
+        If Cp.x >= Math.Min(P1.x, P2.x) And Cp.x <= Math.Max(P1.x, P2.x) And Cp.y >= Math.Min(P1.y, P2.y) And Cp.y <= Math.Max(P1.y, P2.y) And Cp.z >= Math.Min(P1.z, P2.z) And Cp.z <= Math.Max(P1.z, P2.z) Then
             Return True
         Else
             Return False
@@ -1128,7 +1132,7 @@ Module General
 
         ' Option Strict Off lets the text convert to Double implicitly, parsed with the invariant
         ' culture set above.
-        SpGravity = Command(2)
+        If Command.GetUpperBound(0) > 1 Then SpGravity = Command(2)
 
         Try
             ' Called once for the whole run, so elements, nodes and loads from every PCF in the
@@ -1136,8 +1140,8 @@ Module General
             Initialize()
             ReadConfigini()
             NfilePath = Command(1)
-            ' Example: "C:\Out\Line1.N" gives "c:\out\line1.rpt".
-            LogFilename = Command(1).ToLower.Replace(".n", ".rpt")
+            ' Example: "C:\Out\Line1.N" gives "C:\Out\Line1.rpt".
+            LogFilename = IO.Path.ChangeExtension(Command(1), ".rpt")
             '-----------------------------------------------------------------------------------------------------------------------
             'Singe Pcf 
             '******************************************************************************************************************
@@ -1199,10 +1203,10 @@ Module General
 
     Private Sub TransferMultiplePcf()
 
-        If Not MuliplePCFRead() Then Log2File()
-        If Not PcfFile.Process() Then Log2File()
+        If Not MuliplePCFRead() Then Log2File() : Exit Sub
+        If Not PcfFile.Process() Then Log2File() : Exit Sub
 
-        If Not NFileWrite() Then Log2File()
+        If Not NFileWrite() Then Log2File() : Exit Sub
 
         Log2File()
     End Sub
@@ -1253,7 +1257,10 @@ Module General
             ' A new PcfFile is created per input, but the element, node and load arrays are
             ' module-level and keep growing across files.
             PcfFile = New PcfFile
-            PcfFile.Read()
+            If Not PcfFile.Read() Then
+                Pcf.CloseFile()
+                Return False
+            End If
 
             Pcf.CloseFile()
 

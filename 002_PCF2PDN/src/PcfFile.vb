@@ -314,16 +314,17 @@ Public Class PcfFile
     End Sub
 
     ''' <summary>
-    ''' Reads the next non-empty line into buf and, when it starts a new block, switches ReadingPcf.
+    ''' Reads the next non-empty line into buf ("" when only empty lines were left) and, when it
+    ''' starts a new block, switches ReadingPcf.
     ''' LineNumber also counts the empty lines skipped, so messages give the real file line.
     ''' </summary>
     Public Sub ReadLine()
         Do
             buf = Pcf.Read()
             LineNumber = LineNumber + 1
-        Loop While Len(buf) = 0
+        Loop While Len(buf) = 0 And Not EOF(Pcf.Findex)
         '- need to exclude comment lines
-        If buf.Substring(1, 1) = " " Then
+        If Len(buf) < 2 OrElse buf.Substring(1, 1) = " " Then
             Return
         End If
 

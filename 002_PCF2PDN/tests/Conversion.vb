@@ -2,17 +2,25 @@ Imports System.Diagnostics
 
 ''' <summary>
 ''' Runs PCF2PDN.exe as users do, with the one "LIST;OUT.N;SPGRAVITY" argument, on PCF texts that a
-''' test writes, and holds the OUT.N and OUT.rpt lines it wrote.
+''' test writes, and holds the OUT.N and OUT.rpt lines it wrote. A message box is closed with Return,
+''' as a user clicks OK.
 ''' </summary>
 Friend Class Conversion
     Public N As String()
     Public Rpt As String()
 
     ''' <summary>
-    ''' Each text goes to a PCF file of its own, named in that order in the list file. The folder
-    ''' name is lower case, as the converter lowers the report's path.
+    ''' Each text goes to a PCF file of its own, named in that order in the list file.
     ''' </summary>
     Public Sub New(ParamArray pcfs As String())
+        Me.New("out.n;1.0", pcfs)
+    End Sub
+
+    ''' <summary>
+    ''' outAndRest is the argument after LIST, with OUT.N named in the test's folder. N is empty when
+    ''' no OUT.N was written.
+    ''' </summary>
+    Public Sub New(ByVal outAndRest As String, ByVal pcfs As String())
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pcf2pdn-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Dim names(pcfs.Length - 1) As String
@@ -22,16 +30,21 @@ Friend Class Conversion
         Next
         File.WriteAllLines(Path.Combine(dir, "list.txt"), names)
         Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PCF2PDN.exe")
-        Dim start As New ProcessStartInfo("mono", """" & exe & """ """ & Path.Combine(dir, "list.txt") & ";" & Path.Combine(dir, "out.n") & ";1.0""")
+        Dim start As New ProcessStartInfo("mono", """" & exe & """ """ & Path.Combine(dir, "list.txt") & ";" & Path.Combine(dir, outAndRest) & """")
         start.UseShellExecute = False
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using run As Process = Process.Start(start)
-            If Not run.WaitForExit(60000) Then
+            For second As Integer = 1 To 60
+                If run.WaitForExit(1000) Then Exit For
+                Process.Start(New ProcessStartInfo("xdotool", "search --name PCF-to-PDN key --window %@ Return") With {.UseShellExecute = False, .RedirectStandardError = True}).WaitForExit()
+            Next
+            If Not run.HasExited Then
                 run.Kill()
-                Throw New TimeoutException("PCF2PDN did not end: it shows a message box.")
+                Throw New TimeoutException("PCF2PDN did not end.")
             End If
         End Using
-        N = File.ReadAllLines(Path.Combine(dir, "out.n"))
+        Dim out As String = Path.Combine(dir, outAndRest.Split(";"c)(0))
+        N = If(File.Exists(out), File.ReadAllLines(out), New String() {})
         Rpt = File.ReadAllLines(Path.Combine(dir, "out.rpt"))
     End Sub
 

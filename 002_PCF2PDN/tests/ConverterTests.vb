@@ -75,10 +75,13 @@ ITEM-CODE V1
 
     <Fact>
     Public Sub ListOfTwoPcfsGoesIntoOneNeutralFile()
+        ' The first file ends in blank lines.
         Dim c As New Conversion("PIPELINE-REFERENCE A
 PIPE
     END-POINT 0 0 0 100
     END-POINT 1000 0 0 100
+
+
 ", "PIPELINE-REFERENCE B
 PIPE
     END-POINT 1000 0 0 100
@@ -90,6 +93,37 @@ PIPE
         ' The second file's pipe starts at the node where the first one's ends.
         Assert.Equal(pipes(0)(6), pipes(1)(5))
         Assert.Equal(3, c.Records("MNODE").Length)
+        Assert.Empty(c.Rpt)
+    End Sub
+
+    <Fact>
+    Public Sub ListWithAnUnreadablePcfWritesNoNeutralFile()
+        Dim c As New Conversion("PIPE
+    END-POINT 0 0 0 100
+    END-POINT 1000 0 0 100
+", "PIPELINE-REFERENCE B
+    PIPELINE-TEMP HOT
+PIPE
+    END-POINT 1000 0 0 100
+    END-POINT 2000 0 0 100
+")
+        Assert.Empty(c.N)
+        Assert.EndsWith("Unable to Read pcf file. Conversion Failed.", c.Rpt(5))
+    End Sub
+
+    <Fact>
+    Public Sub OutputMayHaveAnyNameAndGravityMayBeLeftOut()
+        Const Pcf As String = "PIPE
+    END-POINT 0 0 0 100
+    END-POINT 1000 0 0 100
+"
+        ' Without SPGRAVITY the load records carry 0.
+        Dim noGravity As New Conversion("out.n", {Pcf})
+        Assert.Equal("0", Assert.Single(noGravity.Records("MLOAD").Where(Function(f) f(3) = "6")).Last())
+        ' The report is OUT.N with its extension changed to .rpt.
+        Dim pdn As New Conversion("out.pdn;1.0", {Pcf})
+        Assert.Equal("1", Assert.Single(pdn.Records("MLOAD").Where(Function(f) f(3) = "6")).Last())
+        Assert.Empty(pdn.Rpt)
     End Sub
 
     <Fact>
@@ -151,22 +185,24 @@ PIPE
     <Theory>
     <InlineData("INCH-SIXTEENTHS", "INCH", "KGS", "UNITS, IN, LB", "PROP", 6, 22.0462)>
     <InlineData("INCH", "MM", "LBS", "UNITS, MM, KG", "MPROP", 2438.4, 4.5359)>
+    <InlineData("INCH", "INCH", "", "UNITS, IN, LB", "PROP", 96, 22.0462)>
+    <InlineData("MM", "MM-HUNDREDTHS", "KGS", "UNITS, MM, KG", "MPROP", 96, 10)>
     Public Sub UnitsSetTheRecordsAndScaleBoresAndWeights(ByVal bore As String, ByVal coords As String, ByVal weight As String,
                                                          ByVal unitsLine As String, ByVal prop As String, ByVal ns As Double, ByVal wt As Double)
+        ' Without UNITS-WEIGHT, weights are in kilograms.
         Dim c As New Conversion("UNITS-BORE " & bore & "
 UNITS-CO-ORDS " & coords & "
-UNITS-WEIGHT " & weight & "
-PIPE
+" & If(weight = "", "", "UNITS-WEIGHT " & weight & vbLf) & "PIPE
     END-POINT 0 0 0 96
-    END-POINT 10 0 0 96
+    END-POINT 1000 0 0 96
     WEIGHT 10
 ")
         Assert.Contains(unitsLine, c.N)
         Dim props = c.Records(prop)
         Assert.Equal(wt, Val(props(0)(5)), 4)
         Assert.Equal(ns, Val(props(1)(4)), 4)
-        ' Co-ordinates stay in the units of the file.
-        Assert.NotEqual("", c.NodeAt(10, 0, 0))
+        ' Co-ordinates stay in the units of the file, but hundredths become millimetres.
+        Assert.NotEqual("", c.NodeAt(If(coords = "MM-HUNDREDTHS", 10, 1000), 0, 0))
     End Sub
 
     <Fact>
@@ -191,6 +227,15 @@ END-POSITION-OPEN
                      c.Records("PI").Select(Function(f) f(5) & "-" & f(6)).OrderBy(Function(s) s))
         Assert.Equal({ends(1) & ":OLET", ends(2) & ":", ends(1) & ":", ends(3) & ":NoSupp"},
                      c.Records("HA").Select(Function(f) f(5) & ":" & f(7)))
+
+        ' A support on a sloping pipe breaks it too.
+        Dim sloping As New Conversion("PIPE
+    END-POINT 0 0 0 100
+    END-POINT 0 1000 2000 100
+SUPPORT
+    CO-ORDS 0 500 1000 0
+")
+        Assert.Equal(2, sloping.Records("PI").Length)
     End Sub
 
     <Fact>
@@ -220,21 +265,26 @@ END-POSITION-OPEN
     End Sub
 
     <Fact>
-    Public Sub InvalidGasketAndUnknownItemAreReportedAndLeftOut()
+    Public Sub ShortEndPointAndUnknownItem()
+        ' A gasket with an end point that has no size is reported and left out; a flange keeps it.
         Dim c As New Conversion("PIPE
     END-POINT 0 0 0 100
     END-POINT 1000 0 0 100
 GASKET
     END-POINT 1000 0 0
     UCI G-1
+FLANGE
+    END-POINT 1000 0 0
+    END-POINT 1100 0 0 100
 FOO
     END-POINT 1000 0 0 100
     END-POINT 1010 0 0 100
 ")
         Assert.Single(c.Records("PI"))
-        Assert.Equal(2, c.Records("MNODE").Length)
+        Assert.Equal({c.NodeAt(1000, 0, 0), c.NodeAt(1100, 0, 0)}, Assert.Single(c.Records("FL")).Skip(5))
+        Assert.Equal(3, c.Records("MNODE").Length)
         Assert.StartsWith("Issues in PCF File: ", c.Rpt(0))
-        Assert.Equal({"Unknown Item FOO in line number 7. Hence, this component is excluded from Transfer.",
+        Assert.Equal({"Unknown Item FOO in line number 10. Hence, this component is excluded from Transfer.",
                       "For Gasket G1 End points are not defined properly. Hence excluded from transfer."},
                      c.Rpt.Skip(1).Where(Function(l) Not l.StartsWith("---")))
     End Sub
