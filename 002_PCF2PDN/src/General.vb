@@ -981,7 +981,9 @@ Module General
 
         ' Cp must lie inside the box that P1 and P2 span, edges included, so a pipe along one axis has
         ' a flat box.
-        If Cp.x >= Math.Min(P1.x, P2.x) And Cp.x <= Math.Max(P1.x, P2.x) And Cp.y >= Math.Min(P1.y, P2.y) And Cp.y <= Math.Max(P1.y, P2.y) And Cp.z >= Math.Min(P1.z, P2.z) And Cp.z <= Math.Max(P1.z, P2.z) Then
+        If Cp.x >= Math.Min(P1.x, P2.x) And Cp.x <= Math.Max(P1.x, P2.x) And _
+           Cp.y >= Math.Min(P1.y, P2.y) And Cp.y <= Math.Max(P1.y, P2.y) And _
+           Cp.z >= Math.Min(P1.z, P2.z) And Cp.z <= Math.Max(P1.z, P2.z) Then
             Return True
         Else
             Return False
