@@ -113,15 +113,15 @@ PIPE
 
     <Fact>
     Public Sub OutputMayHaveAnyNameAndGravityMayBeLeftOut()
-        Const Pcf As String = "PIPE
+        Const OnePipe As String = "PIPE
     END-POINT 0 0 0 100
     END-POINT 1000 0 0 100
 "
         ' Without SPGRAVITY the load records carry 0.
-        Dim noGravity As New Conversion("out.n", {Pcf})
+        Dim noGravity As New Conversion("out.n", {OnePipe})
         Assert.Equal("0", Assert.Single(noGravity.Records("MLOAD").Where(Function(f) f(3) = "6")).Last())
         ' The report is OUT.N with its extension changed to .rpt.
-        Dim pdn As New Conversion("out.pdn;1.0", {Pcf})
+        Dim pdn As New Conversion("out.pdn;1.0", {OnePipe})
         Assert.Equal("1", Assert.Single(pdn.Records("MLOAD").Where(Function(f) f(3) = "6")).Last())
         Assert.Empty(pdn.Rpt)
     End Sub
