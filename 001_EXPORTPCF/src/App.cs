@@ -15,9 +15,9 @@ namespace EXPORTPCF
             string AssemblyLocation = Assembly.GetExecutingAssembly().Location;
             // Looks one level above the add-in's own folder; e.g. add-in in C:\X\Addins\PCF gives
             // C:\X\Addins, so checkSTRESS.exe must sit beside that folder, not inside it.
-            string Temp1 = Directory.GetParent(Path.GetDirectoryName(AssemblyLocation)).FullName;
+            string binFolder = Directory.GetParent(Path.GetDirectoryName(AssemblyLocation)).FullName;
             string MyTabName = "CAEPIPE 3D+";
-            if (File.Exists(Temp1 + @"\checkSTRESS.exe"))
+            if (File.Exists(binFolder + @"\checkSTRESS.exe"))
                 MyTabName = "checkSTRESS";
 
             // CreateRibbonTab throws when the tab already exists, e.g. if another add-in made it
