@@ -410,7 +410,7 @@ namespace EXPORTPCF
         {
             int index = Array.FindIndex(Materials, x => x.Equals(value,
                       StringComparison.OrdinalIgnoreCase));
-            // If no match was found in MyArray, add a new element and again get index
+            // If no match was found in Materials, add a new element and again get index
             if (index == -1)
             {
                 Array.Resize(ref Materials, Materials.Length + 1);
@@ -550,7 +550,6 @@ namespace EXPORTPCF
                 Pipe p = c.Owner as Pipe;
                 if (p != null)
                 {
-                    PipeType type = p.PipeType;
                     Parameter param = p.get_Parameter(BuiltInParameter.RBS_PIPE_OUTER_DIAMETER);
                     if (param != null)
                     {
@@ -785,7 +784,7 @@ namespace EXPORTPCF
             double[] NPSArr = new double[connCount];
             double[] ODArr = new double[connCount];
             double[] WTArr = new double[connCount];
-            double NPS1 = 0.0, NPS2 = 0.0, OD1 = 0.0, OD2 = 0.0;
+            double WT1 = 0.0, WT2 = 0.0, OD1 = 0.0, OD2 = 0.0;
             int i = 0;
             foreach (Connector conn in connMgr.Connectors)
             {
@@ -833,7 +832,7 @@ namespace EXPORTPCF
                     endPointsStr.AppendLine("    END-POINT    " + decode_double(ENDPOINTSX[0].X).ToString() + "    " + decode_double(ENDPOINTSX[0].Y).ToString() + "    " + decode_double(ENDPOINTSX[0].Z).ToString() + "    " + NPSArr[0].ToString() + "    XX    ");
                     endPointsStr.AppendLine("    END-POINT    " + decode_double(Val2.X).ToString() + "    " + decode_double(Val2.Y).ToString() + "    " + decode_double(Val2.Z).ToString() + "    " + NPSArr[0].ToString() + "    XX    ");
                     OD1 = OD2 = ODArr[0];
-                    NPS1 = NPS2 = WTArr[0];
+                    WT1 = WT2 = WTArr[0];
                 }
                 else
                     endPointsStr.AppendLine("    CO-ORDS    " + decode_double(ENDPOINTSX[0].X).ToString() + "    " + decode_double(ENDPOINTSX[0].Y).ToString() + "    " + decode_double(ENDPOINTSX[0].Z).ToString());
@@ -852,8 +851,8 @@ namespace EXPORTPCF
                 }
                 OD1 = ODArr[0];
                 OD2 = ODArr[1];
-                NPS1 = WTArr[0];
-                NPS2 = WTArr[1];
+                WT1 = WTArr[0];
+                WT2 = WTArr[1];
             }
             else if (connCount == 3)
             {
@@ -866,8 +865,8 @@ namespace EXPORTPCF
                         endPointsStr.AppendLine("    BRANCH1-POINT    " + decode_double(ENDPOINTSX[2].X).ToString() + "    " + decode_double(ENDPOINTSX[2].Y).ToString() + "    " + decode_double(ENDPOINTSX[2].Z).ToString() + "    " + NPSArr[2].ToString() + "    XX");
                         OD1 = ODArr[0];
                         OD2 = ODArr[2];
-                        NPS1 = WTArr[0];
-                        NPS2 = WTArr[2];
+                        WT1 = WTArr[0];
+                        WT2 = WTArr[2];
                     }
                     else if (System.Math.Abs(ENDPOINTSZ[0].AngleTo(ENDPOINTSZ[2])) > System.Math.PI / 2.0)
                     {
@@ -876,8 +875,8 @@ namespace EXPORTPCF
                         endPointsStr.AppendLine("    BRANCH1-POINT    " + decode_double(ENDPOINTSX[1].X).ToString() + "    " + decode_double(ENDPOINTSX[1].Y).ToString() + "    " + decode_double(ENDPOINTSX[1].Z).ToString() + "    " + NPSArr[1].ToString() + "    XX");
                         OD1 = ODArr[0];
                         OD2 = ODArr[1];
-                        NPS1 = WTArr[0];
-                        NPS2 = WTArr[1];
+                        WT1 = WTArr[0];
+                        WT2 = WTArr[1];
                     }
                     else
                     {
@@ -886,8 +885,8 @@ namespace EXPORTPCF
                         endPointsStr.AppendLine("    BRANCH1-POINT    " + decode_double(ENDPOINTSX[0].X).ToString() + "    " + decode_double(ENDPOINTSX[0].Y).ToString() + "    " + decode_double(ENDPOINTSX[0].Z).ToString() + "    " + NPSArr[0].ToString() + "    XX");
                         OD1 = ODArr[1];
                         OD2 = ODArr[0];
-                        NPS1 = WTArr[1];
-                        NPS2 = WTArr[0];
+                        WT1 = WTArr[1];
+                        WT2 = WTArr[0];
                     }
                     XYZ Pi = IntersectThreeLines(ENDPOINTSX[0], ENDPOINTSZ[0].Negate(), ENDPOINTSX[1], ENDPOINTSZ[1].Negate(), ENDPOINTSX[2], ENDPOINTSZ[2].Negate());
                     if (Pi != null)
@@ -905,13 +904,13 @@ namespace EXPORTPCF
                     {
                         endPointsStr.AppendLine("    BRANCH" + CP.ToString() + "-POINT    " + decode_double(ENDPOINTSX[i].X).ToString() + "    " + decode_double(ENDPOINTSX[i].Y).ToString() + "    " + decode_double(ENDPOINTSX[i].Z).ToString() + "    " + NPSArr[i].ToString() + "    XX    ");
                         CP += 1;
-                        NPS2 = WTArr[i];
+                        WT2 = WTArr[i];
                         OD2 = ODArr[i];
                     }
                     else if (NPSArr[i] == dMax)
                     {
                         endPointsStr.AppendLine("    END-POINT    " + decode_double(ENDPOINTSX[i].X).ToString() + "    " + decode_double(ENDPOINTSX[i].Y).ToString() + "    " + decode_double(ENDPOINTSX[i].Z).ToString() + "    " + NPSArr[i].ToString() + "    XX    ");
-                        NPS1 = WTArr[i];
+                        WT1 = WTArr[i];
                         OD1 = ODArr[i];
                     }
                 }
@@ -926,8 +925,8 @@ namespace EXPORTPCF
             }
             endPointsStr.AppendLine("    OUTER-DIAMETER1    " + OD1.ToString());
             endPointsStr.AppendLine("    OUTER-DIAMETER2    " + OD2.ToString());
-            endPointsStr.AppendLine("    WALL-THICKNESS1    " + NPS1.ToString());
-            endPointsStr.AppendLine("    WALL-THICKNESS2    " + NPS2.ToString());
+            endPointsStr.AppendLine("    WALL-THICKNESS1    " + WT1.ToString());
+            endPointsStr.AppendLine("    WALL-THICKNESS2    " + WT2.ToString());
             Parameter weight_param = fitting.LookupParameter(WEIGHT);
             if (weight_param != null)
             {
@@ -942,7 +941,6 @@ namespace EXPORTPCF
             StringBuilder endPointsStr = new StringBuilder();
             GetFittingType(fitting);
             endPointsStr.AppendLine(type);
-            ConnectorSet connectorSet = fitting.MEPModel.ConnectorManager.Connectors;
             endPointsStr.AppendLine(GetPointsData(fitting, type));
             endPointsStr.Append("    ITEM-CODE    " + GetMaterial(fitting, ref Materials).ToString());
             return endPointsStr.ToString();
@@ -1279,7 +1277,7 @@ namespace EXPORTPCF
                     {
                         selectedIds.Add(reference.ElementId);
                     }
-                    Autodesk.Revit.DB.Fabrication.FabricationUtils.ExportToPCF(uiDocument.Document, selectedIds.ToList(), PCFFile);
+                    Autodesk.Revit.DB.Fabrication.FabricationUtils.ExportToPCF(uiDocument.Document, selectedIds, PCFFile);
 
                 }
                 catch (Autodesk.Revit.Exceptions.OperationCanceledException)
