@@ -146,44 +146,44 @@ Module General
         Try
             Dim strtemp() As String
             Dim hfile As Integer
-            Dim line_Renamed As String
+            Dim iniLine As String
             hfile = FreeFile()
             Dim config_ini As String = App & "\config_pcf.ini"
 
             FileOpen(hfile, config_ini, OpenMode.Input, OpenAccess.Read)
 
             Do While Not EOF(hfile)
-                line_Renamed = LineInput(hfile)
+                iniLine = LineInput(hfile)
 
                 ' Keys are found as case-insensitive substrings anywhere in the line, so one line
                 ' can set several names. The value is the text between the first and second colon,
                 ' uppercased and not trimmed.
-                If line_Renamed.ToLower.IndexOf("od1") <> -1 Then
-                    strtemp = line_Renamed.Split(":"c)
+                If iniLine.ToLower.IndexOf("od1") <> -1 Then
+                    strtemp = iniLine.Split(":"c)
                     If UBound(strtemp) > 0 Then
                         ODIA1 = strtemp(1).ToUpper
                     End If
                 End If
-                If line_Renamed.ToLower.IndexOf("od2") <> -1 Then
-                    strtemp = line_Renamed.Split(":"c)
+                If iniLine.ToLower.IndexOf("od2") <> -1 Then
+                    strtemp = iniLine.Split(":"c)
                     If UBound(strtemp) > 0 Then
                         ODIA2 = strtemp(1).ToUpper
                     End If
                 End If
-                If line_Renamed.ToLower.IndexOf("wtk1") <> -1 Then
-                    strtemp = line_Renamed.Split(":"c)
+                If iniLine.ToLower.IndexOf("wtk1") <> -1 Then
+                    strtemp = iniLine.Split(":"c)
                     If UBound(strtemp) > 0 Then
                         WALLTHK1 = strtemp(1).ToUpper
                     End If
                 End If
-                If line_Renamed.ToLower.IndexOf("wtk2") <> -1 Then
-                    strtemp = line_Renamed.Split(":"c)
+                If iniLine.ToLower.IndexOf("wtk2") <> -1 Then
+                    strtemp = iniLine.Split(":"c)
                     If UBound(strtemp) > 0 Then
                         WALLTHK2 = strtemp(1).ToUpper
                     End If
                 End If
-                If line_Renamed.ToLower.IndexOf("lapjoint-stubend") <> -1 Then
-                    strtemp = line_Renamed.Split(":"c)
+                If iniLine.ToLower.IndexOf("lapjoint-stubend") <> -1 Then
+                    strtemp = iniLine.Split(":"c)
                     If UBound(strtemp) > 0 Then
                         LAPJOINT_STUB_END = strtemp(1).ToUpper
                     End If
@@ -219,8 +219,7 @@ Module General
     '-----------------------------------------------------------------------------------------------------------------
     Public Function GetMaterial(ByVal Icode As String) As String
 
-        ' 5 is MatInfo.Material.
-        GetMaterial = ReadMaterialInfo(Icode, 5)
+        GetMaterial = ReadMaterialInfo(Icode, MatInfo.Material)
 
     End Function
 
@@ -235,17 +234,17 @@ Module General
             ' The first entry with a matching item code wins. A SearchData outside 2..7 gives "".
             If Mtrl_Info(index).Item_Code = Icode Then
                 Select Case SearchData
-                    Case 2
+                    Case MatInfo.Type
                         Return Mtrl_Info(index).Type
-                    Case 3
+                    Case MatInfo.Spec
                         Return Mtrl_Info(index).Spec
-                    Case 4
+                    Case MatInfo.Clas
                         Return Mtrl_Info(index).Clas
-                    Case 5
+                    Case MatInfo.Material
                         Return Mtrl_Info(index).Material
-                    Case 6
+                    Case MatInfo.Grade
                         Return Mtrl_Info(index).Grade
-                    Case 7
+                    Case MatInfo.Schedule
                         Return Mtrl_Info(index).Schedule
                 End Select
             End If
@@ -320,7 +319,6 @@ Module General
     Public Function AllocateLoad(ByVal Temp As Double) As Double
 
 
-        Dim Inx As Integer = 0
         Dim Sg As Double
 
         ' The first load is created here and then found by GetLoadSeg below, as long as its SegId
@@ -393,7 +391,6 @@ Module General
     '----------------------------------------------------------------------
     Public Function GetNodeIndex(ByVal pos As Position, Optional ByVal ElbowCentre As Boolean = False) As Integer
         Dim index As Integer
-        Dim Inx As Integer = 0
 
         ' Elbow centre points are never merged with existing nodes. Returning 0 forces
         ' AllocateNode to create a new one.
@@ -485,9 +482,8 @@ Module General
 
         Nfile.Write("! Model Design File : " & PcfFileName)
         Nfile.Write("! Line name(s)      : " & NeuFilename)
-        ' Int32.GetHashCode returns the value itself, so this prints the month number.
         Nfile.Write("Date                : " & dat.Hour & ":" & dat.Minute & ":" & dat.Second & " " & _
-                    dat.Day & " " & dat.Month.GetHashCode & " " & dat.Year)
+                    dat.Day & " " & dat.Month & " " & dat.Year)
         Nfile.Write("PCF-to-PDN Translator Copy Right 2008")
         ' Any BaseUnits other than ENGLISH is written as metric.
         If BaseUnits = "ENGLISH" Then
@@ -822,10 +818,10 @@ Module General
     ' AddElbow makes an addtional Elbow for coordinates larger than 720 bendra
     '------------------------------------------------------------------------------------
     Public Sub AddElbow(ByVal CPnt2 As Position)
-        Dim P1 As Position = New Position
-        Dim P2 As Position = New Position
-        Dim CP1 As Position = New Position
-        Dim PMid As Position = New Position
+        Dim P1 As Position
+        Dim P2 As Position
+        Dim CP1 As Position
+        Dim PMid As Position
 
         P1 = element(numelements).pEtype.valp1
         P2 = element(numelements).pEtype.valP2
@@ -867,8 +863,7 @@ Module General
 
         'Add a Pipe Element
         PcfFile.AllocateElement(ElementDef.Pipe)
-        Dim ep As Pipe = New Pipe()
-        ep = element(Inx).pEtype
+        Dim ep As Pipe = element(Inx).pEtype
 
         element(numelements).pEtype.copy(ep)
 
