@@ -41,7 +41,9 @@ Public Class LNodes
                 NY = Decode_double(s(2))
                 NZ = Decode_double(s(3))
 
-                AX = AY = AZ = 0.0
+                AX = 0.0
+                AY = 0.0
+                AZ = 0.0
                 TAM = True
 
             Case "ATTRIBUTE2"

@@ -656,7 +656,7 @@ Public Class PcfFile
                             Else
                                 ' A keyword with no value still creates a load case at 0.0, so
                                 ' pressures read after it have a case to go into.
-                                LoadSegId = AllocateLoad(CDbl(0.0))
+                                LoadSegId = AllocateLoad(0.0)
                             End If
                         End If
 
@@ -666,7 +666,7 @@ Public Class PcfFile
                             If UBound(lines) > 0 Then
                                 LoadSegId = AddPressure(CDbl(lines(1))) 'required for inserting the Pressures to proper Load case
                             Else
-                                LoadSegId = AddPressure(CDbl(0.0))
+                                LoadSegId = AddPressure(0.0)
                             End If
                         End If
 
@@ -771,7 +771,6 @@ Public Class PcfFile
         Catch er As Exception
             Dim s As String = "Error in Pcf file" & vbCrLf & Pcf.FileName _
                         & " at  Linenumber =  " & CStr(LineNumber) & "." & vbCrLf & buf & vbCrLf
-            Dim errNumber As Integer = Err.Number
             ShowError(s & Err.Description + " Unable to Read pcf file. Conversion Failed.")
             Return False
         End Try
@@ -815,8 +814,8 @@ Public Class PcfFile
                 ' The For bound is read once when the loop starts. If BreakPipe adds elements,
                 ' they are not scanned for the same point, but the next point sees the new count.
                 For I = 1 To numelements
-                    ' 1 is PIPE. Fittings, supports and every other type are never broken.
-                    If element(I).Etype = 1 Then 'PIPE = 1 
+                    ' Fittings, supports and every other type are never broken.
+                    If element(I).Etype = PIPE Then
                         'intresting that realy not check because
                         'the olets do not modify PCF at all, neither
                         'the pipe broken or changed, so olet is not more
@@ -836,7 +835,7 @@ Public Class PcfFile
                 ' Points already marked Processed are skipped, so no point breaks a second pipe.
                 If pnt.Processed Then Continue For '- this point has been processed
                 For I = 1 To numelements
-                    If element(I).Etype = 1 Then 'PIPE = 1 
+                    If element(I).Etype = PIPE Then
                         'intresting that realy not check because
                         'the olets do not modify PCF at all, neither
                         'the pipe broken or changed, so olet is not more
