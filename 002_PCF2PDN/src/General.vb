@@ -941,11 +941,8 @@ Module General
         Dim cosy As Double
         Dim cosz As Double
 
-        ' InBetweenPoints takes P1 and P2 in either order, so the second call gives the same answer.
         If InBetweenPoints(P1, P2, Cp) = False Then
-            If InBetweenPoints(P2, P1, Cp) = False Then
-                Return False
-            End If
+            Return False
         End If
 
         dis = Math.Sqrt((P2.x - P1.x) ^ 2 + (P2.y - P1.y) ^ 2 + (P2.z - P1.z) ^ 2)
